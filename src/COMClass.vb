@@ -500,54 +500,54 @@ Public Class ComClass
                     If (data(21) = "0" Or (data(21) = "1" And inclNonRunners = True)) Then
                         idx = idx + 1
                         ReDim Preserve prices(idx)
-                        prices(i) = New Price
-                        prices(i).selection = data(0)
+                        prices(idx) = New Price
+                        prices(idx).selection = data(0)
                         ' Columns 1 to 6 are the back ladder from third-best to best, and 7 to 12
                         ' are the lay ladder from best to third-best, each as odds then money.
-                        prices(i).backOdds3 = getVal(data(1))
-                        prices(i).backMoney3 = getVal(data(2))
-                        prices(i).backOdds2 = getVal(data(3))
-                        prices(i).backMoney2 = getVal(data(4))
-                        prices(i).backOdds1 = getVal(data(5))
-                        prices(i).backMoney1 = getVal(data(6))
-                        prices(i).layOdds1 = getVal(data(7))
-                        prices(i).layMoney1 = getVal(data(8))
-                        prices(i).layOdds2 = getVal(data(9))
-                        prices(i).layMoney2 = getVal(data(10))
-                        prices(i).layOdds3 = getVal(data(11))
-                        prices(i).layMoney3 = getVal(data(12))
-                        prices(i).liability = getVal(data(13))
-                        prices(i).reductionFactor = getVal(data(14))
-                        prices(i).lastMatched = getVal(data(15))
-                        prices(i).totalMatched = getVal(data(16))
-                        prices(i).averagePriceMatched = getVal(data(17))
+                        prices(idx).backOdds3 = getVal(data(1))
+                        prices(idx).backMoney3 = getVal(data(2))
+                        prices(idx).backOdds2 = getVal(data(3))
+                        prices(idx).backMoney2 = getVal(data(4))
+                        prices(idx).backOdds1 = getVal(data(5))
+                        prices(idx).backMoney1 = getVal(data(6))
+                        prices(idx).layOdds1 = getVal(data(7))
+                        prices(idx).layMoney1 = getVal(data(8))
+                        prices(idx).layOdds2 = getVal(data(9))
+                        prices(idx).layMoney2 = getVal(data(10))
+                        prices(idx).layOdds3 = getVal(data(11))
+                        prices(idx).layMoney3 = getVal(data(12))
+                        prices(idx).liability = getVal(data(13))
+                        prices(idx).reductionFactor = getVal(data(14))
+                        prices(idx).lastMatched = getVal(data(15))
+                        prices(idx).totalMatched = getVal(data(16))
+                        prices(idx).averagePriceMatched = getVal(data(17))
                         ' Only the exact text "False" gives False; any other value, including
                         ' empty, gives True.
                         If data(18) = "False" Then
-                            prices(i).inPlay = False
+                            prices(idx).inPlay = False
                         Else
-                            prices(i).inPlay = True
+                            prices(idx).inPlay = True
                         End If
                         If data(19) = "False" Then
-                            prices(i).suspended = False
+                            prices(idx).suspended = False
                         Else
-                            prices(i).suspended = True
+                            prices(idx).suspended = True
                         End If
                         If data(20) = "False" Then
-                            prices(i).closed = False
+                            prices(idx).closed = False
                         Else
-                            prices(i).closed = True
+                            prices(idx).closed = True
                         End If
-                        prices(i).timeOfWithdrawal = data(22)
+                        prices(idx).timeOfWithdrawal = data(22)
                         If data(21) = "0" Then
-                            prices(i).nonRunner = False
+                            prices(idx).nonRunner = False
                         Else
-                            prices(i).nonRunner = True
+                            prices(idx).nonRunner = True
                         End If
-                        prices(i).marketId = data(23)
-                        prices(i).numberOfWinners = getVal(data(24))
-                        prices(i).inPlayDelay = getVal(data(25))
-                        prices(i).selectionId = getVal(data(26))
+                        prices(idx).marketId = data(23)
+                        prices(idx).numberOfWinners = getVal(data(24))
+                        prices(idx).inPlayDelay = getVal(data(25))
+                        prices(idx).selectionId = getVal(data(26))
 
                     End If
                 Next
