@@ -15,7 +15,12 @@ Module Example
         For Each p As Price In ba.getPrices()
             Console.WriteLine("  " & p.selection & " back " & p.backOdds1 & " lay " & p.layOdds1)
         Next
+        Dim first As Price = ba.getPrices()(0)
+        Console.WriteLine("Back " & first.selection & " at " & first.backOdds1 & ": ref " & ba.placeBet(first.selectionId, "B", first.backOdds1, 2))
         Threading.Thread.Sleep(3500)
+        For Each b As Bet In ba.getBets()
+            Console.WriteLine("  bet " & b.ref & ": " & b.betType & " " & b.stake & " on " & b.selection & " at " & b.odds & If(b.matched, ", matched", ", unmatched"))
+        Next
         ba.dispose()
         End
     End Sub
@@ -37,5 +42,9 @@ Module Example
 
     Private Sub ba_pricesUpdated() Handles ba.pricesUpdated
         Console.WriteLine("pricesUpdated at " & Now.ToLongTimeString)
+    End Sub
+
+    Private Sub ba_betPlaced(ByVal ref As String, ByVal selecId As Integer, ByVal avgPriceMatched As Double, ByVal sizeMatched As Double, ByVal resultCode As String, ByVal token As String) Handles ba.betPlaced
+        Console.WriteLine("betPlaced: ref " & ref & ", " & sizeMatched & " matched at " & avgPriceMatched & ", " & resultCode)
     End Sub
 End Module

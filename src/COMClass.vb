@@ -766,7 +766,7 @@ Public Class ComClass
             updateBet = res
         Catch ex As Exception
             Dim res As Object = New UpdateBetResult
-            res.returnCode = "UNKNOWN ERROR"
+            res.resultCode = "UNKNOWN ERROR"
             updateBet = res
         End Try
     End Function

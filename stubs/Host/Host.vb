@@ -124,7 +124,7 @@ Public Class RemoteHost
     Private nodes As List(Of Node)
     Private ReadOnly tabs As New List(Of Tab) From {New Tab}
     Private ReadOnly placed As New List(Of PlacedBet)
-    Private lastRef As Long = 1000
+    Private lastRef As Long = 90000
     Private pricesUpdated, betPlaced, betsUpdated, depthComplete, volumeComplete, scoresUpdated As [Delegate]
 
     Public Sub New(ByVal dataFile As String)
