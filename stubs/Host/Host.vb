@@ -466,14 +466,9 @@ Public Class RemoteHost
             Join(r.meta.ToArray, Chr(10))}, "|")).ToArray, "~")
     End Function
 
-    ''' <summary>
-    ''' Looks in the tab's market first, then in every market.
-    ''' </summary>
     Public Function getSelectionName(ByVal selectionId As String, ByVal tabIndex As Integer) As String Implements IRemote.getSelectionName
         SyncLock gate
-            Dim markets As IEnumerable(Of Node) = nodes.Where(Function(n) n.kind = "M")
-            If tabs(tabIndex).market IsNot Nothing Then markets = markets.Prepend(tabs(tabIndex).market)
-            Dim r As Runner = markets.SelectMany(Function(n) n.runners).FirstOrDefault(Function(x) x.id.ToString = selectionId)
+            Dim r As Runner = nodes.SelectMany(Function(n) n.runners).FirstOrDefault(Function(x) x.id.ToString = selectionId)
             Return If(r Is Nothing, "", r.name)
         End SyncLock
     End Function
