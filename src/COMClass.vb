@@ -57,7 +57,9 @@ Public Class ComClass
                 IO.Directory.CreateDirectory(dir)
             End If
 
-            Dim traceListener As Logging.FileLogTraceListener = New Logging.FileLogTraceListener()
+            ' One listener serves the whole process, so later instances add none.
+            If Not IsNothing(Trace.Listeners("BA_COM_Diagnostic")) Then Exit Sub
+            Dim traceListener As Logging.FileLogTraceListener = New Logging.FileLogTraceListener("BA_COM_Diagnostic")
 
             traceListener.AutoFlush = True
             traceListener.Location = Logging.LogFileLocation.Custom
@@ -212,6 +214,7 @@ Public Class ComClass
                 serverPort = "8000"
             End If
         Catch ex As Exception
+            FileClose(1)
             serverPort = "8000"
         End Try
     End Sub
@@ -1020,7 +1023,17 @@ Public Class ComClass
             Return ex.ToString
         End Try
     End Function
+    ''' <summary>
+    ''' Frees this instance's channel name; a later call connects afresh.
+    ''' </summary>
     Public Sub dispose()
+        Try
+            Runtime.Remoting.Channels.ChannelServices.UnregisterChannel(ipcChannel)
+        Catch ex As Exception
+
+        End Try
+        ipcChannel = Nothing
+        initialised = False
         Finalize()
     End Sub
     ''' <summary>
