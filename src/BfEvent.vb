@@ -17,8 +17,8 @@ Public Class BfEvent
     startTimeValue As Date, _
     exchangeId As Integer, _
     marketType As String, _
-    turnInPlay_ As String, _
-    bspMarket_ As String)
+    turnInPlayValue As String, _
+    bspMarketValue As String)
 
     event_ = eventValue
     eventId_ = eventIdValue
@@ -27,8 +27,8 @@ Public Class BfEvent
     ' isMarket is True only when marketType equals "M". Any other value, including Nothing, gives
     ' False.
     isMarket = (marketType = "M")
-    turnInPlay = turnInPlay_
-    bspMarket = bspMarket_
+    turnInPlay = turnInPlayValue
+    bspMarket = bspMarketValue
   End Sub
 
   Public ReadOnly Property eventName() As String

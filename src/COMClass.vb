@@ -17,7 +17,7 @@ Public Class ComClass
     Event pricesUpdated()
     Event betPlaced(ByVal ref As String, ByVal selecId As Integer, ByVal avgPriceMatched As Double, ByVal sizeMatched As Double, ByVal resultCode As String, ByVal token As String)
     Event betsUpdated(ByRef bets() As Object, ByVal betsCount As Integer, ByVal tabIndex As Integer, ByVal marketId As Integer, ByVal marketName As String)
-    Event getMarketDepthComplete(ByVal marfketDepth As Object, ByVal resultCode As String)
+    Event getMarketDepthComplete(ByVal marketDepth As Object, ByVal resultCode As String)
     Event getAllTradedVolumeComplete(ByVal tradedVolume As Object, ByVal resultCode As String)
     Event soccerScoresUpdated(ByVal marketId As Integer, ByVal score As String, ByVal scorer As String, ByVal scorePeriod As Integer, ByVal scoreTime As Integer)
     Private inclNonRunners As Boolean = False
@@ -409,15 +409,15 @@ Public Class ComClass
         Init()
         Try
             Dim allData() As Object = server.getEvents(eventId, serverIP)
-            Dim event1 As String
+            Dim eventEntry As String
             Dim res() As Object = New Object() {Nothing}
             Dim data() As String
             Dim idx As Integer = -1
-            For Each event1 In allData
+            For Each eventEntry In allData
 
                 idx = idx + 1
                 ReDim Preserve res(idx)
-                data = Split(event1, "|")
+                data = Split(eventEntry, "|")
                 ' Older seven-field-less entries get "" for the last argument. Fewer than six
                 ' fields, or a date that the current culture cannot parse, falls back to a single
                 ' blank BfEvent.
@@ -735,7 +735,7 @@ Public Class ComClass
             bd.betCategoryType = fields(4)
             ' An empty date leaves matchedDate at its default instead of failing a conversion.
             If fields(5) <> "" Then bd.matchedDate = fields(5)
-            bd.MatchedSize = getVal(fields(6))
+            bd.matchedSize = getVal(fields(6))
             bd.price = getVal(fields(7))
             bd.remainingSize = getVal(fields(8))
             bd.requestedSize = getVal(fields(9))

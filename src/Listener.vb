@@ -11,10 +11,7 @@ Public Class Listener
   ''' ref is Long here, while baEvents.betPlaced takes it as String.
   ''' </summary>
   Public Event betPlaced(ref As Long, selecId As Integer, avgPriceMatched As Double, sizeMatched As Double, resultCode As String, token As String, tabIndex As Integer)
-  ''' <summary>
-  ''' The second argument carries the tab index even though it is named idx.
-  ''' </summary>
-  Public Event betsUpdated(bets() As String, idx As Integer, marketId As Integer, marketName As String)
+  Public Event betsUpdated(bets() As String, tabIndex As Integer, marketId As Integer, marketName As String)
   Public Event pricesUpdated(tabIndex As Integer)
   Public Event getMarketDepthComplete(marketDepth As String, resultCode As String, tabIndex As Integer)
   Public Event getAllTradedVolumeComplete(tradedVolume As String, resultCode As String, tabIndex As Integer)

@@ -15,7 +15,7 @@ Friend Class IpInjectorSinkProvider
   End Sub
 
   'Also need this constructor for serialization to work.
-  Public Sub New(ByVal properties As System.Collections.IDictionary, ByVal ByValproviderdata As System.Collections.ICollection)
+  Public Sub New(ByVal properties As System.Collections.IDictionary, ByVal providerData As System.Collections.ICollection)
   End Sub
 
   ''' <summary>
