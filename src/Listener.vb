@@ -1,5 +1,3 @@
-Imports IRemoteLib
-
 ''' <summary>
 ''' Remoting callback target. Each callBack method re-raises its arguments as the matching event for
 ''' local handlers.

@@ -1,6 +1,3 @@
-Imports BettingAssistantCom.Application
-Imports System.Net.Sockets
-Imports System.Runtime.CompilerServices
 Imports System.Runtime.Remoting.Channels
 
 Namespace Global.BettingAssistantCom
