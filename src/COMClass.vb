@@ -418,7 +418,7 @@ Public Class ComClass
                 idx = idx + 1
                 ReDim Preserve res(idx)
                 data = Split(eventEntry, "|")
-                ' Older seven-field-less entries get "" for the last argument. Fewer than six
+                ' Entries with only six fields get "" for the last argument. Fewer than six
                 ' fields, or a date that the current culture cannot parse, falls back to a single
                 ' blank BfEvent.
                 If data.Length >= 7 Then
@@ -448,7 +448,7 @@ Public Class ComClass
         backField = server.backField(odds, stake, serverIP, tabIndex)
     End Function
     Public Function placeBet(ByVal selecId As Integer, ByVal betType As String, ByVal odds As Double, ByVal stake As Double, Optional ByVal waitForResult As Boolean = True, Optional ByVal token As String = "", Optional ByVal fillKillDelay As Double = -1, Optional ByVal keepBetType As Byte = 3) As String
-        'keep bet type - when 3, default used,, otherwise set to value
+        'keep bet type - when 3, default used, otherwise set to value
         Init()
         Try
             Dim kbt(0) As Byte
@@ -468,7 +468,7 @@ Public Class ComClass
 
     End Function
     Public Function placeBets(ByVal selecId() As Integer, ByVal betType() As String, ByVal odds() As Double, ByVal stake() As Double, Optional ByVal waitForResult As Boolean = True, Optional ByVal token() As String = Nothing, Optional ByVal fillKillDelay As Double = -1, Optional ByVal keepBetType() As Byte = Nothing) As String()
-        'keep bet type - when 3, default used,, otherwise set to value
+        'keep bet type - when 3, default used, otherwise set to value
         Init()
         Try
             placeBets = server.placeBets(selecId, betType, odds, stake, serverIP, tabIndex, waitForResult, token, fillKillDelay, keepBetType)
